@@ -75,17 +75,25 @@ Public Class frmMain
             ReadResources(XmlFileName)
         Else
             Me.Close()
+            ' Nothing else may touch the form once it is closed, or a new handle keeps it open.
+            Exit Sub
         End If
 
         ' Progressbar
         If bShowProgressbar = True Then
             Me.ShowInTaskbar = True
+            ' Load runs inside Show with the form already marked visible, so it is hidden first
+            ' and then shown, which maps the window.
+            Me.Visible = False
             Me.Visible = True
             Me.Opacity = 100
             ' The maximum is the child count from ReadSettings; WriteLog stops incrementing at
             ' this value.
             pBar.Maximum = intMaxProg
         Else
+            ' Hidden before ShowInTaskbar recreates the window handle, so the new window is not
+            ' shown and Load is not raised again.
+            Me.Visible = False
             Me.ShowInTaskbar = False
             Me.Visible = False
             Me.Opacity = 0
