@@ -52,7 +52,12 @@ Public Class frmMain
     Private intMaxProg As Integer = 0
     Private resTable As New Hashtable
 
+    Private bLoading As Boolean = False
+
     Private Sub OemInstall_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' ShowInTaskbar below recreates the window, which raises Load again before this one ends.
+        If bLoading Then Exit Sub
+        bLoading = True
 
         ' Check commandline
         Dim CmdArgs() As String = Environment.GetCommandLineArgs
@@ -91,9 +96,6 @@ Public Class frmMain
             ' this value.
             pBar.Maximum = intMaxProg
         Else
-            ' Hidden before ShowInTaskbar recreates the window handle, so the new window is not
-            ' shown and Load is not raised again.
-            Me.Visible = False
             Me.ShowInTaskbar = False
             Me.Visible = False
             Me.Opacity = 0
