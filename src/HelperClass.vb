@@ -11,8 +11,10 @@ Public Class HelperClass
     ' Bug #1108495
     ' http://www.codeproject.com/internet/writeiniread.asp
     ' Odd Design/Explanation: From MSDN: Does not specifically work only with Windows Ini files.
+    ' lpString is Nothing when a key is deleted, so it goes in as a plain string: a null string
+    ' can't be copied back as Declare's other strings are.
     Private Declare Auto Function WritePrivateProfileString Lib "Kernel32" Alias "WritePrivateProfileString" (ByVal lpAppName As String, _
-        ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+        ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, ByVal lpFileName As String) As Integer
 
     Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" Alias "GetPrivateProfileString" (ByVal lpApplicationName As String, _
         ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, _
