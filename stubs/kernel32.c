@@ -76,7 +76,8 @@ static size_t section_end(const ini_t *ini, long sec)
 /* The key's line in the section, or -1. */
 static long find_key(const ini_t *ini, long sec, const char *key)
 {
-    for (size_t i = (size_t)sec + 1; i < section_end(ini, sec); i++) {
+    size_t end = section_end(ini, sec);
+    for (size_t i = (size_t)sec + 1; i < end; i++) {
         const char *eq = strchr(ini->lines[i], '=');
         if (eq && same_name(ini->lines[i], eq, key))
             return (long)i;
@@ -97,10 +98,6 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
     while (isspace((unsigned char)*value)) value++;
     size_t n = strlen(value);
     while (n > 0 && isspace((unsigned char)value[n - 1])) n--;
-    if (size <= 0) {
-        ini_free(&ini);
-        return 0;
-    }
     if (n > (size_t)size - 1)
         n = (size_t)size - 1;
     while (n > 0 && ((unsigned char)value[n] & 0xC0) == 0x80)
