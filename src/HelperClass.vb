@@ -92,11 +92,12 @@ Public Class HelperClass
         Dim BakupFile As String
         Dim file_stream_in As System.IO.StreamReader
         Dim file_stream_out As System.IO.StreamWriter
+        Dim bDone As Boolean = False
 
         Try
             If File.Exists(FileName) Then
                 ' The output is written to a ".bak" file next to the input, then copied back
-                ' over the original in Finally and deleted.
+                ' over the original in Finally and deleted; after an error it is only deleted.
                 BakupFile = FileName & ".bak"
                 file_stream_in = New System.IO.StreamReader(FileName)
                 file_stream_out = New System.IO.StreamWriter(BakupFile, False)
@@ -139,6 +140,7 @@ Public Class HelperClass
 
                 ' The result is a string, not a Boolean: "True", "False" when the file is
                 ' missing, or "Error: " plus the exception text.
+                bDone = True
                 Return "True"
             Else
                 Return "False"
@@ -160,7 +162,7 @@ Public Class HelperClass
             ' BakupFile stays Nothing when the input file is missing, and File.Exists(Nothing)
             ' returns False, so nothing is copied then.
             If File.Exists(BakupFile) AndAlso File.Exists(FileName) Then
-                File.Copy(BakupFile, FileName, True)
+                If bDone Then File.Copy(BakupFile, FileName, True)
                 File.Delete(BakupFile)
             End If
         End Try

@@ -124,6 +124,7 @@ Public Class frmMain
         Dim BakFile As String
         Dim SReader As System.IO.StreamReader
         Dim SWriter As System.IO.StreamWriter
+        Dim bDone As Boolean = False
         Try
             If System.IO.File.Exists(FileName) = True Then
                 BakFile = FileName & ".bak"
@@ -135,6 +136,7 @@ Public Class frmMain
                     SWriter.WriteLine(line)
                     line = SReader.ReadLine
                 Loop
+                bDone = True
                 Return True
             Else
                 Return False
@@ -144,11 +146,11 @@ Public Class frmMain
             Return False
         Finally
             ' Both streams are closed before the copy, because an open handle would make File.Copy
-            ' fail.
+            ' fail. A script whose rewrite failed partway is kept as it was.
             If SReader IsNot Nothing Then : SReader.Close() : SReader = Nothing : End If
             If SWriter IsNot Nothing Then : SWriter.Flush() : SWriter.Close() : SWriter = Nothing : End If
             If System.IO.File.Exists(BakFile) = True AndAlso System.IO.File.Exists(FileName) = True Then
-                System.IO.File.Copy(BakFile, FileName, True)
+                If bDone Then System.IO.File.Copy(BakFile, FileName, True)
                 System.IO.File.Delete(BakFile)
             End If
         End Try
