@@ -70,13 +70,15 @@ Public Class JobTests
     Public Sub Job06_ResourceStringsAndBuiltInPlaceholdersFillTheScript()
         Dim r As New ScriptRun
         r.Run(<oeminstall>
-                  <resource_en><Folder value=<%= r.P("from-resource") %>/></resource_en>
+                  <resource_en><Folder value=<%= r.P("from-resource") %>/><Odd value=<%= r.P("R&D <1> ""2""") %>/></resource_en>
                   <directory>
                       <create path="%Folder%"/>
+                      <create path="%Odd%"/>
                       <create path=<%= r.P("%Lang%-%PCName%-%PWD8%") %>/>
                   </directory>
               </oeminstall>)
         Assert.True(IO.Directory.Exists(r.P("from-resource")))
+        Assert.True(IO.Directory.Exists(r.P("R&D <1> ""2""")))
         Dim made = IO.Path.GetFileName(IO.Directory.GetDirectories(r.Dir, "*-*-*")(0))
         Dim lang = Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName
         Assert.Matches("^" & lang & "-" & Environment.MachineName & "-[0-9A-Za-w]{8}$", made)

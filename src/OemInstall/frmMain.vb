@@ -164,7 +164,9 @@ Public Class frmMain
         Dim tmpLine As String = line
         Dim ResEnum As IEnumerator = resTable.GetEnumerator
         While ResEnum.MoveNext
-            tmpLine = tmpLine.Replace("%" & ResEnum.Current.key & "%", ResEnum.Current.value)
+            ' The value is escaped again, as the parser unescaped it, so the rewritten script stays
+            ' well-formed.
+            tmpLine = tmpLine.Replace("%" & ResEnum.Current.key & "%", System.Security.SecurityElement.Escape(ResEnum.Current.value))
         End While
         Return tmpLine
     End Function
