@@ -104,6 +104,7 @@ Public Class File
                         Application.DoEvents()
                     Loop While Not myProcess.HasExited
                 End If
+                If myProcess IsNot Nothing Then myProcess.Dispose()
             End If
 
         Catch e As Exception
