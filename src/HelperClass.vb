@@ -122,7 +122,7 @@ Public Class HelperClass
 
                     sLine = sLine.Replace("%StartupPath%", System.Windows.Forms.Application.StartupPath)
                     sLine = sLine.Replace("%PCName%", System.Environment.MachineName)
-                    sLine = sLine.Replace("%Lang%", System.Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToString)
+                    sLine = sLine.Replace("%Lang%", System.Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName)
                     sLine = sLine.Replace("%SystemPath%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.System))
                     sLine = sLine.Replace("%ProgramFilesPath%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles))
                     sLine = sLine.Replace("%LocalAppPath%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData))

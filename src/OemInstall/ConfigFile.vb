@@ -24,7 +24,7 @@ Public Class ConfigFile
             mConfigFileName = configfile
             SetOption(key, Value)
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
 
     End Sub
@@ -56,7 +56,7 @@ Public Class ConfigFile
             End If
 
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
 
     End Sub

@@ -23,7 +23,7 @@ Public Class Directory
             End If
 
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 
@@ -43,7 +43,7 @@ Public Class Directory
                 System.IO.Directory.Delete(Source, True)
             End If
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 
@@ -56,7 +56,7 @@ Public Class Directory
             ' which is logged.
             System.IO.Directory.Delete(path, True)
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 
@@ -70,7 +70,7 @@ Public Class Directory
                 System.IO.Directory.CreateDirectory(path)
             End If
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 End Class

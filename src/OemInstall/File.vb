@@ -28,7 +28,7 @@ Public Class File
             End If
 
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 
@@ -48,7 +48,7 @@ Public Class File
                 System.IO.File.Delete(Source)
             End If
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 
@@ -61,7 +61,7 @@ Public Class File
             ' folder.
             System.IO.File.Delete(filename)
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
         End Try
     End Sub
 
@@ -108,7 +108,7 @@ Public Class File
             End If
 
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
 
         End Try
     End Sub
@@ -131,7 +131,7 @@ Public Class File
             End If
 
         Catch e As Exception
-            RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+            RaiseEvent NewFunctionCall("Exception: " & e.Message)
 
         End Try
     End Sub

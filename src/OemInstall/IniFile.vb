@@ -24,7 +24,7 @@ Namespace OemInstall
                 RaiseEvent NewFunctionCall("IniFile.WriteValue: File=" & inifile & ", Section=" & section & ", Name=" & name & ", Value=" & value)
                 HelperClass.WriteIni(inifile, section, name, value)
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
 
@@ -41,7 +41,7 @@ Namespace OemInstall
                 ' removes the key when the string is null.
                 HelperClass.WriteIni(inifile, section, name, value)
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
 
@@ -68,7 +68,7 @@ Namespace OemInstall
                     HelperClass.WriteIni(dfilename, dsection, dname, value)
                 End If
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
     End Class
@@ -93,7 +93,7 @@ Namespace OemInstall
                 ' Values that look numeric are written as DWORD by SaveSetting.
                 HelperClass.SaveSetting(HelperClass.GetRegKey(key), HelperClass.GetSubKey(key), name, value)
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
 
@@ -119,7 +119,7 @@ Namespace OemInstall
                     HelperClass.SaveSetting(HelperClass.GetRegKey(dkey), HelperClass.GetSubKey(dkey), dname, value)
                 End If
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
 
@@ -133,7 +133,7 @@ Namespace OemInstall
                 RaiseEvent NewFunctionCall("Registry.DeleteValue: Key=" & skey & ", Name=" & sname)
                 HelperClass.DeleteSetting(HelperClass.GetRegKey(skey), HelperClass.GetSubKey(skey), sname)
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
     End Class
@@ -175,7 +175,7 @@ Namespace OemInstall
                     RaiseEvent NewFunctionCall("RunAssembly.FromFile Return: " & objAssemblyReturn.ToString)
                 End If
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
 
@@ -212,7 +212,7 @@ Namespace OemInstall
                     RaiseEvent NewFunctionCall("RunAssembly.ExecuteFunction Return: " & objAssemblyReturn.ToString)
                 End If
             Catch e As Exception
-                RaiseEvent NewFunctionCall("Exception: " & e.Message.ToString)
+                RaiseEvent NewFunctionCall("Exception: " & e.Message)
             End Try
         End Sub
 
@@ -262,7 +262,7 @@ Namespace OemInstall
             ' reports that compilation failed.
             If results.Errors.Count <> 0 Then
                 For i = 0 To results.Errors.Count - 1
-                    RaiseEvent NewFunctionCall("Compiler Exception: " & results.Errors(i).ErrorNumber.ToString & ": " & results.Errors(i).ErrorText.ToString & vbNewLine & "Datei: " & Filename)
+                    RaiseEvent NewFunctionCall("Compiler Exception: " & results.Errors(i).ErrorNumber & ": " & results.Errors(i).ErrorText & vbNewLine & "Datei: " & Filename)
                 Next
                 Return Nothing
             Else

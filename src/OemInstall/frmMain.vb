@@ -26,7 +26,7 @@ Public Class frmMain
     ''' Default script is the executable's own name with an .xml extension, in the startup folder.
     ''' </summary>
     Private XmlFileName As String = Application.StartupPath & "\" & System.IO.Path.GetFileNameWithoutExtension(Application.ExecutablePath) & ".xml"
-    Private strLang As String = System.Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToString
+    Private strLang As String = System.Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName
 
     Private WithEvents myFile As New File
     Private WithEvents myDirectory As New Directory
@@ -271,7 +271,7 @@ Public Class frmMain
         ' accepts.
         bShowProgressbar = HelperClass.GetAttribValue(XmlAttribs, "progressbar", True)
 
-        Element = CType(XmlDoc.DocumentElement, XmlNode).ChildNodes.GetEnumerator
+        Element = XmlDoc.DocumentElement.ChildNodes.GetEnumerator
         While Element.MoveNext
             ' Every root child must be an element; a comment node here fails this cast.
             intMaxProg += CType(Element.Current, XmlElement).ChildNodes.Count
@@ -284,7 +284,7 @@ Public Class frmMain
         Dim XmlDoc As New XmlDocument : Dim strLang2 As String = "resource_" & strLang.ToLower
         Dim Element As IEnumerator
         XmlDoc.Load(Filename)
-        Element = CType(XmlDoc.DocumentElement, XmlNode).ChildNodes.GetEnumerator
+        Element = XmlDoc.DocumentElement.ChildNodes.GetEnumerator
         ' The search covers the whole InnerXml text, so the name appearing anywhere counts as
         ' present; otherwise English is used.
         If XmlDoc.DocumentElement.InnerXml.ToLower.IndexOf(strLang2) < 0 Then strLang2 = "resource_en"
