@@ -169,7 +169,7 @@ Public Class HelperClass
     End Function
 
     Shared Function ReadIni(ByVal file As String, ByVal section As String, ByVal Key As String, Optional ByVal DefaultValue As String = "") As String
-        Dim strTemp As String, strTempb As String, iRet As Integer
+        Dim strTemp As String, iRet As Integer
         ' The API fills this 512-character buffer in place. Longer values come back truncated.
         strTemp = Space(512)
 
@@ -177,8 +177,7 @@ Public Class HelperClass
 
         ' iRet counts the characters copied, without the terminating null. A missing key
         ' returns DefaultValue.
-        strTempb = strTemp.Substring(0, iRet)
-        Return strTempb
+        Return strTemp.Substring(0, iRet)
     End Function
 
     Shared Sub WriteIni(ByVal file As String, ByVal section As String, ByVal Key As String, ByVal Value As String)

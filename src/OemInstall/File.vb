@@ -76,7 +76,7 @@ Public Class File
 
             ' A missing program is skipped; only the call line is logged.
             If IO.File.Exists(filename) Then
-                Dim myProcess As New System.Diagnostics.Process
+                Dim myProcess As System.Diagnostics.Process
                 Dim StartInfo As New System.Diagnostics.ProcessStartInfo
 
                 StartInfo.Arguments = parameter
