@@ -262,7 +262,7 @@ Public Class frmMain
     Private Sub ReadSettings(ByVal Filename)
         Dim XmlDoc As New XmlDocument
         Dim XmlAttribs As XmlAttributeCollection
-        Dim Element As IEnumerator
+        Dim CategoryEnum As IEnumerator
 
         XmlDoc.Load(Filename)
         XmlAttribs = XmlDoc.DocumentElement.Attributes
@@ -271,30 +271,30 @@ Public Class frmMain
         ' accepts.
         bShowProgressbar = HelperClass.GetAttribValue(XmlAttribs, "progressbar", True)
 
-        Element = XmlDoc.DocumentElement.ChildNodes.GetEnumerator
-        While Element.MoveNext
+        CategoryEnum = XmlDoc.DocumentElement.ChildNodes.GetEnumerator
+        While CategoryEnum.MoveNext
             ' Every root child must be an element; a comment node here fails this cast.
-            intMaxProg += CType(Element.Current, XmlElement).ChildNodes.Count
+            intMaxProg += CType(CategoryEnum.Current, XmlElement).ChildNodes.Count
         End While
         XmlDoc = Nothing
     End Sub
 
     Private Sub ReadResources(ByVal Filename)
         ' strLang is the two-letter UI language, e.g. "de" gives "resource_de".
-        Dim XmlDoc As New XmlDocument : Dim strLang2 As String = "resource_" & strLang.ToLower
-        Dim Element As IEnumerator
+        Dim XmlDoc As New XmlDocument : Dim strResSection As String = "resource_" & strLang.ToLower
+        Dim CategoryEnum As IEnumerator
         XmlDoc.Load(Filename)
-        Element = XmlDoc.DocumentElement.ChildNodes.GetEnumerator
+        CategoryEnum = XmlDoc.DocumentElement.ChildNodes.GetEnumerator
         ' The search covers the whole InnerXml text, so the name appearing anywhere counts as
         ' present; otherwise English is used.
-        If XmlDoc.DocumentElement.InnerXml.ToLower.IndexOf(strLang2) < 0 Then strLang2 = "resource_en"
-        While Element.MoveNext
-            If CType(Element.Current, XmlNode).Name.ToLower = strLang2 Then
-                Dim Elements As IEnumerator = CType(Element.Current, XmlNode).ChildNodes.GetEnumerator
-                While Elements.MoveNext
+        If XmlDoc.DocumentElement.InnerXml.ToLower.IndexOf(strResSection) < 0 Then strResSection = "resource_en"
+        While CategoryEnum.MoveNext
+            If CType(CategoryEnum.Current, XmlNode).Name.ToLower = strResSection Then
+                Dim ElementEnum As IEnumerator = CType(CategoryEnum.Current, XmlNode).ChildNodes.GetEnumerator
+                While ElementEnum.MoveNext
                     ' The element name is the key; a duplicate name in the section makes
                     ' Hashtable.Add throw.
-                    resTable.Add(Elements.Current.name, HelperClass.GetAttribValue(Elements.Current.attributes, "value", False))
+                    resTable.Add(ElementEnum.Current.name, HelperClass.GetAttribValue(ElementEnum.Current.attributes, "value", False))
                 End While
                 ' Only the first matching section is read.
                 Exit While
