@@ -70,7 +70,6 @@ Public Class HelperClass
     ''' </summary>
     Overloads Shared Function CreateRandomString(ByVal Length As Integer) As String
 
-        Dim strResult As String = String.Empty
         Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder()
         Dim chars As String
 
